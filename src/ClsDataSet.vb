@@ -7,6 +7,10 @@ Public Class ClsDataSet
     Public Event XMLProcessado(VdataSet As DataSet)
     Public Event LendoXML(Percentual As Integer)
 
+    Public Enum acao
+        insert
+    End Enum
+
     Public Shared Function RecuperaDadosServidor(Nome As String, Imei As String, Optional Parametros As String = "", Optional ExibeErro As Boolean = False) As DataSet
         Dim VDataSet As New DataSet
 

@@ -64,4 +64,14 @@ Namespace My
             End Set
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.SolreTra.My.MySettings
+            Get
+                Return Global.SolreTra.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
