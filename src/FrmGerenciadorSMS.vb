@@ -138,45 +138,47 @@ Public Structure MSGComandosSMS
 
         If aporta IsNot Nothing Then
 
-            AddHandler aporta.DataReceived, AddressOf DadosRecebidosNaPorta
-            PortasInstanciadas.Add(aporta)
+            SyncLock PortasInstanciadas
+                AddHandler aporta.DataReceived, AddressOf DadosRecebidosNaPorta
+                PortasInstanciadas.Add(aporta)
 
-            ' Every per-modem list is appended in this method in the same order, so this index
-            ' addresses this port's entry in all of them.
-            Dim Posicao As Integer = PortasInstanciadas.Count - 1
+                ' Every per-modem list is appended in this method in the same order, so this index
+                ' addresses this port's entry in all of them.
+                Dim Posicao As Integer = PortasInstanciadas.Count - 1
 
-            TBDispositivos.Add(New DataSetGeral.DispositivosDataTable)
-            TBComandos.Add(New DataSetGeral.FilaComandosDataTable)
-            ListaMensagensRecebidas.Add(New DataSetGeral.MensagensDataTable)
+                TBDispositivos.Add(New DataSetGeral.DispositivosDataTable)
+                TBComandos.Add(New DataSetGeral.FilaComandosDataTable)
+                ListaMensagensRecebidas.Add(New DataSetGeral.MensagensDataTable)
 
-            Dim LinhaDispositivo As DataRow = TBDispositivos(Posicao).NewRow
-            LinhaDispositivo(0) = aporta.PortName
-            ' The part after the colon is stored as it stands. A name without a colon makes this
-            ' line throw.
-            LinhaDispositivo(1) = Split(Porta, ":")(1)
-            LinhaDispositivo(3) = Posicao
+                Dim LinhaDispositivo As DataRow = TBDispositivos(Posicao).NewRow
+                LinhaDispositivo(0) = aporta.PortName
+                ' The part after the colon is stored as it stands. A name without a colon makes this
+                ' line throw.
+                LinhaDispositivo(1) = Split(Porta, ":")(1)
+                LinhaDispositivo(3) = Posicao
 
-            TBDispositivos(Posicao).Rows.Add(LinhaDispositivo)
+                TBDispositivos(Posicao).Rows.Add(LinhaDispositivo)
 
-            ContadorErrosDispositivo.Add(0)
+                ContadorErrosDispositivo.Add(0)
 
-            ' Fires every 10 s on a pool thread, first 10 s from now, with this device's position
-            ' as state.
-            ListaTimer.Add(New Threading.Timer(AddressOf timerDisparado, Posicao, 10000, 10000))
+                ' Fires every 10 s on a pool thread, first 10 s from now, with this device's position
+                ' as state.
+                ListaTimer.Add(New Threading.Timer(AddressOf timerDisparado, Posicao, 10000, 10000))
 
-            ListaTBMensagensEnviadas.Add(New DataSetGeral.FilaEnvioDataTable)
+                ListaTBMensagensEnviadas.Add(New DataSetGeral.FilaEnvioDataTable)
 
-            ' ATI goes first because its reply fills the IMEI, and timerDisparado does nothing for
-            ' this modem until then. Text mode lets AT+CMGS take a quoted number and text closed
-            ' by Chr(26). The UCS2 character set makes received text arrive as hex for LerUCS2.
-            AdicionaFila(Posicao, Split(Porta, ":")(0), "ATI" & vbCr, "")
-            AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CMGF=1" & vbCr, "")
-            AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CPMS=""SM""" & vbCr, "")
-            AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CSCS=""UCS2""" & vbCr, "")
+                ' ATI goes first because its reply fills the IMEI, and timerDisparado does nothing for
+                ' this modem until then. Text mode lets AT+CMGS take a quoted number and text closed
+                ' by Chr(26). The UCS2 character set makes received text arrive as hex for LerUCS2.
+                AdicionaFila(Posicao, Split(Porta, ":")(0), "ATI" & vbCr, "")
+                AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CMGF=1" & vbCr, "")
+                AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CPMS=""SM""" & vbCr, "")
+                AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CSCS=""UCS2""" & vbCr, "")
 
-            ' Must be added before DispararComandos. The ATI reply is handled inside that call,
-            ' and RecuperaFilaMensagens writes into this slot.
-            DataSetFilaMensagens.Add(New DataSet)
+                ' Must be added before DispararComandos. The ATI reply is handled inside that call,
+                ' and RecuperaFilaMensagens writes into this slot.
+                DataSetFilaMensagens.Add(New DataSet)
+            End SyncLock
             DispararComandos(aporta)
         Else
             ' Not a modem: open ports whose device row carries this port name are collected here
