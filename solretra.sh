@@ -8,6 +8,7 @@ faltam=""
 command -v mono >/dev/null || faltam="$faltam mono-complete"
 command -v Xvfb >/dev/null || faltam="$faltam xvfb"
 command -v socat >/dev/null || faltam="$faltam socat"
+command -v openbox >/dev/null || faltam="$faltam openbox"
 command -v gcc >/dev/null || faltam="$faltam gcc"
 if [ -n "$faltam" ]; then
     apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $faltam >/dev/null
@@ -15,7 +16,7 @@ fi
 
 for projeto in src stubs/System.Management stubs/Modem stubs/Painel ${1/iniciar/}; do
     [ "$projeto" = testar ] && projeto=tests
-    dotnet build -nologo -v q -clp:ErrorsOnly "$projeto"
+    dotnet build -nologo -v q -clp:ErrorsOnly\;NoSummary "$projeto"
     gcc -shared -fPIC -O2 -o "$projeto/bin/Debug/net48/libkernel32.so" stubs/kernel32/kernel32.c
 done
 gcc -shared -fPIC -O2 -o stubs/Modem/bin/Debug/net48/linhas_modem.so stubs/Modem/linhas_modem.c -ldl
@@ -27,11 +28,12 @@ if [ -z "$DISPLAY" ]; then
     Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &
     export DISPLAY=:97
     sleep 1
+    openbox >/dev/null 2>&1 &
 fi
 
 case "$1" in
 testar)
-    dotnet test --no-build -nologo tests
+    DOTNET_CLI_UI_LANGUAGE=en dotnet test --no-build -nologo tests
     ;;
 iniciar)
     dados=$raiz/dados
