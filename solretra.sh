@@ -33,7 +33,7 @@ fi
 
 case "$1" in
 testar)
-    DOTNET_CLI_UI_LANGUAGE=en dotnet test --no-build -nologo tests
+    DOTNET_CLI_UI_LANGUAGE=en dotnet test --no-build -nologo tests $FILTRO
     ;;
 iniciar)
     dados=$raiz/dados

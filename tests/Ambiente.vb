@@ -79,9 +79,11 @@ Public MustInherit Class Ambiente
         Tela.Start()
         Dim Novo As FrmGerenciadorSMS = Nothing
         Espera(Function()
-                   Novo = Application.OpenForms.OfType(Of FrmGerenciadorSMS).FirstOrDefault(Function(f) Not Abertos.Contains(f) AndAlso f.Visible)
+                   ' Shown: Mono ignores a Close that comes while the form is still being shown.
+                   Novo = Application.OpenForms.OfType(Of FrmGerenciadorSMS).FirstOrDefault(Function(f) Not Abertos.Contains(f) AndAlso CBool(GetType(Form).GetField("shown_raised", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
                    Return Novo IsNot Nothing
                End Function, 30)
+        Assert.NotNull(Novo)
         Return Novo
     End Function
 
@@ -93,6 +95,7 @@ Public MustInherit Class Ambiente
                    Caixa = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
                    Return Caixa IsNot Nothing
                End Function, 10)
+        Assert.True(Caixa IsNot Nothing, String.Join(",", Application.OpenForms.Cast(Of Form).Select(Function(f) f.GetType().Name & "/" & f.Visible)))
         Dim Texto = Caixa.Text & ": " & CStr(Privado(Caixa, "msgbox_text"))
         Caixa.Invoke(New Action(Sub() Caixa.DialogResult = Resposta))
         Return Texto
