@@ -14,26 +14,30 @@ if [ -n "$faltam" ]; then
     apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $faltam >/dev/null
 fi
 
-for projeto in src stubs/System.Management stubs/Modem stubs/Painel ${1/iniciar/}; do
-    [ "$projeto" = testar ] && projeto=tests
+projetos="src stubs/System.Management stubs/Modem stubs/Painel"
+[ "$1" = testar ] && projetos="$projetos tests"
+for projeto in $projetos; do
     dotnet build -nologo -v q -clp:ErrorsOnly\;NoSummary "$projeto"
-    gcc -shared -fPIC -O2 -o "$projeto/bin/Debug/net48/libkernel32.so" stubs/kernel32/kernel32.c
 done
+gcc -shared -fPIC -O2 -o src/bin/Debug/net48/libkernel32.so stubs/kernel32/kernel32.c
+[ "$1" = testar ] && cp src/bin/Debug/net48/libkernel32.so tests/bin/Debug/net48/
 gcc -shared -fPIC -O2 -o stubs/Modem/bin/Debug/net48/linhas_modem.so stubs/Modem/linhas_modem.c -ldl
 
 export MONO_PATH=$raiz/stubs/System.Management/bin/Debug/net48 MONO_IOMAP=all LANG=pt_BR.UTF-8
 export LD_PRELOAD=$raiz/stubs/Modem/bin/Debug/net48/linhas_modem.so
-trap 'kill $(jobs -p) 2>/dev/null' EXIT
+trap 'kill $(jobs -p) 2>/dev/null || true' EXIT
 if [ -z "$DISPLAY" ]; then
-    Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &
-    export DISPLAY=:97
+    tela=97
+    while [ -e /tmp/.X11-unix/X$tela ]; do tela=$((tela + 1)); done
+    Xvfb :$tela -screen 0 1024x768x24 >/dev/null 2>&1 &
+    export DISPLAY=:$tela
     sleep 1
     openbox >/dev/null 2>&1 &
 fi
 
 case "$1" in
 testar)
-    DOTNET_CLI_UI_LANGUAGE=en dotnet test --no-build -nologo tests $FILTRO
+    DOTNET_CLI_UI_LANGUAGE=en dotnet test --no-build -nologo tests
     ;;
 iniciar)
     dados=$raiz/dados
@@ -43,7 +47,7 @@ iniciar)
     for n in 1 2; do
         mkdir -p "$dados/modem$n"
         socat pty,raw,echo=0,link="$dados/portas/modem$n" pty,raw,echo=0,link="$dados/portas/modem$n.b" &
-        sleep 0.5
+        while [ ! -e "$dados/portas/modem$n.b" ]; do sleep 0.1; done
         mono stubs/Modem/bin/Debug/net48/Modem.exe "$dados/portas/modem$n.b" "$dados/modem$n" 35000000000000$n &
         printf 'AttachedTo=%s\tDescription=Modem simulado %s\n' "$dados/portas/modem$n" $n >> "$WMI_REPOSITORY/Win32_POTSModem.txt"
     done

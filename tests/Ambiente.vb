@@ -89,6 +89,10 @@ Public MustInherit Class Ambiente
 
     ''' <summary>Closes the window and answers its confirmation box; returns the box's caption and text.</summary>
     Public Shared Function Fecha(Tela As Form, Resposta As DialogResult) As String
+        ' As a user's click on it would, the window is activated first: Mono ignores a Close while
+        ' another (modal) window is the active one.
+        Tela.Invoke(New Action(AddressOf Tela.Activate))
+        Espera(Function() NaTela(Tela, Function() Form.ActiveForm Is Tela), 5)
         Tela.BeginInvoke(New Action(AddressOf Tela.Close))
         Dim Caixa As Form = Nothing
         Espera(Function()
@@ -127,7 +131,7 @@ Public MustInherit Class Ambiente
         For Each Temporizador As Threading.Timer In CType(Privado(Formulario, "ListaTimer"), IEnumerable)
             Temporizador.Dispose()
         Next
-        Fecha(Formulario, DialogResult.Yes)
+        If Not Formulario.IsDisposed Then Fecha(Formulario, DialogResult.Yes)
         For Each Porta As IO.Ports.SerialPort In CType(Privado(Formulario, "PortasInstanciadas"), IEnumerable)
             Porta.Close()
         Next

@@ -55,15 +55,6 @@ Public Class TestesSemModem
     End Sub
 
     <Fact>
-    Public Sub Encerrar_PedeConfirmacaoENaoMantemAberto()
-        Dim Outra = AbreSolreTra(Path.Combine(Amb.Pasta, "wmi"))
-        Assert.Equal("SolreTra: Deseja realmente encerrar o SolreTra?", Fecha(Outra, DialogResult.No))
-        Assert.True(Espera(Function() NaTela(Outra, Function() Outra.Visible), 5))
-        Fecha(Outra, DialogResult.Yes)
-        Assert.True(Espera(Function() Outra.IsDisposed OrElse Not Outra.Visible, 10))
-    End Sub
-
-    <Fact>
     Public Sub RecuperaDadosServidor_RespostaVaziaEServidorFora()
         Assert.Null(ClsDataSet.RecuperaDadosServidor("SMS", "1", "xml=S"))
         Dim Servidor = Global.SolreTra.My.MySettings.Default.RetornosServidor
@@ -102,5 +93,24 @@ Public Class TestesSemModem
         Assert.Equal("", Privado(Tela, "LerUCS2", "004"))
         Assert.Equal("", Privado(Tela, "LerUCS2", "00ZZ"))
         Assert.Equal("AEIOU aeiou AO ao Cc Uu AEIOU aeiou ñ", Funcoes.RemoverAcento("ÁÉÍÓÚ âêîôû ÃÕ ãõ Çç Üü ÀÈÌÒÙ àèìòù ñ"))
+    End Sub
+End Class
+
+''' <summary>Job 4, on a SolreTra of its own that the test closes.</summary>
+Public Class TestesEncerrar
+    Implements IClassFixture(Of AmbienteSemModem)
+
+    Private ReadOnly Tela As FrmGerenciadorSMS
+
+    Public Sub New(Amb As AmbienteSemModem)
+        Tela = Amb.Formulario
+    End Sub
+
+    <Fact>
+    Public Sub Encerrar_PedeConfirmacaoENaoMantemAberto()
+        Assert.Equal("SolreTra: Deseja realmente encerrar o SolreTra?", Fecha(Tela, DialogResult.No))
+        Assert.True(Espera(Function() NaTela(Tela, Function() Tela.Visible), 5))
+        Fecha(Tela, DialogResult.Yes)
+        Assert.True(Espera(Function() Tela.IsDisposed, 10))
     End Sub
 End Class
