@@ -19,14 +19,11 @@ Namespace System.Management
             Next
         End Sub
 
-        Default Public Property Item(propertyName As String) As Object
+        Default Public ReadOnly Property Item(propertyName As String) As Object
             Get
                 If Not Propriedades.ContainsKey(propertyName) Then Throw New ManagementException()
                 Return Propriedades(propertyName)
             End Get
-            Set(value As Object)
-                Propriedades(propertyName) = value
-            End Set
         End Property
     End Class
 
