@@ -37,7 +37,7 @@ Public Class Funcoes
         Dim PaginaCodigo As String = ""
         Dim WC As Net.WebClient
         Dim HTML As Net.HttpWebRequest
-        Dim Resposta As Net.WebResponse
+        Dim Resposta As Net.WebResponse = Nothing
         Dim MeuStream As IO.StreamReader
 
         Try
@@ -57,6 +57,7 @@ Public Class Funcoes
 
         Catch ex As Exception
 
+            If Resposta IsNot Nothing Then Resposta.Close()
             ' Timeouts, HTTP error statuses and bad URLs all return "", the same value as an empty
             ' page.
             Return ""
@@ -138,7 +139,7 @@ Public Class Funcoes
             MSGEmail.Body = Mensagem
             ' Mensagem is sent as HTML, so it is read as markup rather than plain text.
             MSGEmail.IsBodyHtml = True
-            SMTPserver.Credentials = New System.Net.NetworkCredential("site@empresa.example", "SMTP_PASSWORD")
+            SMTPserver.Credentials = New System.Net.NetworkCredential(My.Settings.EmailUsuario, My.Settings.EmailSenha)
             SMTPserver.Send(MSGEmail)
             MSGEmail.Dispose()
 
@@ -168,14 +169,15 @@ Public Class Funcoes
 
             Teste.PortName = Porta
             ' Fixed line settings of 115200 baud, 8 data bits, no parity and 1 stop bit. Flow
-            ' control is RTS/CTS, with DTR and RTS raised.
+            ' control is RTS/CTS, with DTR and RTS raised; RTS is raised before the handshake is
+            ' set, since the port refuses RtsEnable once the handshake drives RTS.
             Teste.BaudRate = 115200
             Teste.Parity = Parity.None
             Teste.DataBits = 8
             Teste.StopBits = StopBits.One
+            Teste.RtsEnable = True
             Teste.Handshake = Ports.Handshake.RequestToSend
             Teste.DtrEnable = True
-            Teste.RtsEnable = True
             ' Writes made with WriteLine end in CR LF.
             Teste.NewLine = vbCrLf
 

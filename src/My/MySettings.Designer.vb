@@ -63,6 +63,30 @@ Namespace My
                 Me("ProcessamentoServidor") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property EmailUsuario() As String
+            Get
+                Return CType(Me("EmailUsuario"),String)
+            End Get
+            Set
+                Me("EmailUsuario") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property EmailSenha() As String
+            Get
+                Return CType(Me("EmailSenha"),String)
+            End Get
+            Set
+                Me("EmailSenha") = value
+            End Set
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
