@@ -70,9 +70,10 @@ Public Class ClsDataSet
         End If
 
         VConteudo &= "]"
-        ' This strips CR+LF pairs everywhere, including inside messages; bare LF characters
-        ' remain.
-        VConteudo = VConteudo.Replace(vbCrLf, "")
+        ' This strips CR+LF pairs everywhere, including inside messages; backslashes and the
+        ' other control characters are escaped, as JSON strings require.
+        VConteudo = VConteudo.Replace(vbCrLf, "").Replace("\", "\\")
+        VConteudo = Text.RegularExpressions.Regex.Replace(VConteudo, "[\x00-\x1F]", Function(m) "\u" & AscW(m.Value).ToString("x4"))
 
         ' The file is overwritten on each call and must exist before UploadFile reads it.
         Dim sw As New StreamWriter(Application.StartupPath & "\" & VImei & "\exp_sms.txt")

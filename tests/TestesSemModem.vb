@@ -71,12 +71,12 @@ Public Class TestesSemModem
     End Sub
 
     <Fact>
-    Public Sub SalvaDados_EnviaJsonComApostrofosESemQuebras()
+    Public Sub SalvaDados_EnviaJsonComApostrofosEscapesESemQuebras()
         Dim Mensagens As New DataSetGeral.MensagensDataTable
-        Mensagens.Rows.Add("11912345678", "Diz ""olá""" & vbCrLf & "ação", Now, "9", "CMGL: 1,")
+        Mensagens.Rows.Add("11912345678", "Diz ""olá""" & vbCrLf & "ação" & vbLf & "c:\x", Now, "9", "CMGL: 1,")
         Mensagens.Rows.Add("21987654321", "ok", Now, "9", "CMGL: 2,")
         Assert.True(ClsDataSet.SalvaDados(Nothing, "Mensagens", ClsDataSet.acao.insert, Mensagens, False, "9"))
-        Assert.Equal("[{""CELULARSMS"":""11912345678"",""MENSAGEM"":""Diz 'ola'acao""},{""CELULARSMS"":""21987654321"",""MENSAGEM"":""ok""}]",
+        Assert.Equal("[{""CELULARSMS"":""11912345678"",""MENSAGEM"":""Diz 'ola'acao\u000ac:\\x""},{""CELULARSMS"":""21987654321"",""MENSAGEM"":""ok""}]",
                      File.ReadAllText(Path.Combine(Amb.Pasta, "uploads", "9-1.json")))
         Dim Servidor = Global.SolreTra.My.MySettings.Default.ProcessamentoServidor
         Try
