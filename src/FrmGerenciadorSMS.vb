@@ -79,6 +79,9 @@ Public Structure MSGComandosSMS
 
                     ' Numbers of 8 characters or fewer are skipped without any result row.
                     If Len(Celular) > 8 Then
+                        ' The modem is set to the UCS2 character set, so the number and the text go as
+                        ' UCS2 hex.
+                        Celular = EscreverUCS2(Celular)
                         Dim MsgOriginal = Trim(DataSetFilaMensagens(Posicao).Tables(0).Rows(ifor).Item("SmsMensagem"))
                         Dim Mensagem1 As String = MsgOriginal
                         Dim Mensagem2 As String = ""
@@ -110,19 +113,19 @@ Public Structure MSGComandosSMS
 
 
                         Randomize()
-                        AdicionaFila(Posicao, .Item("porta"), Mensagem1 & Chr(26), TBDispositivos(Posicao).Rows(0).Item("imei"), 0, 0, "MSG")
+                        AdicionaFila(Posicao, .Item("porta"), EscreverUCS2(Mensagem1) & Chr(26), TBDispositivos(Posicao).Rows(0).Item("imei"), 0, 0, "MSG")
 
 
                         If Mensagem2 <> "" Then
                             AdicionaFila(Posicao, .Item("porta"), "AT+CMGS=""" & Celular & """" & vbCr, .Item("imei"), 0, 0, "MSG")
                             Randomize()
-                            AdicionaFila(Posicao, .Item("porta"), Mensagem2 & Chr(26), TBDispositivos(Posicao).Rows(0).Item("imei"), 0, 0, "MSG")
+                            AdicionaFila(Posicao, .Item("porta"), EscreverUCS2(Mensagem2) & Chr(26), TBDispositivos(Posicao).Rows(0).Item("imei"), 0, 0, "MSG")
                         End If
 
                         If Mensagem3 <> "" Then
                             AdicionaFila(Posicao, .Item("porta"), "AT+CMGS=""" & Celular & """" & vbCr, .Item("imei"), 0, 0, "MSG")
                             Randomize()
-                            AdicionaFila(Posicao, .Item("porta"), Mensagem3 & Chr(26), TBDispositivos(Posicao).Rows(0).Item("imei"), 0, 0, "MSG")
+                            AdicionaFila(Posicao, .Item("porta"), EscreverUCS2(Mensagem3) & Chr(26), TBDispositivos(Posicao).Rows(0).Item("imei"), 0, 0, "MSG")
                         End If
                     End If
 
@@ -223,6 +226,9 @@ Public Structure MSGComandosSMS
         End Try
         Return Retorno
     End Function
+    Private Function EscreverUCS2(ByVal iText As String) As String
+        Return BitConverter.ToString(System.Text.Encoding.BigEndianUnicode.GetBytes(iText)).Replace("-", "")
+    End Function
     Sub timerDisparado(state As Object)
         Try
             If Not IsNothing(PortasInstanciadas(state.ToString)) And PortasInstanciadas(state.ToString).IsOpen Then
@@ -268,8 +274,9 @@ Public Structure MSGComandosSMS
         If PainelDispositivos.InvokeRequired Then
             PainelDispositivos.Invoke(New ProcessaBotoesDispositivosInvoke(AddressOf ProcessaBotoesDispositivos))
         Else
-            For Each botao In PainelDispositivos.Controls
+            For Each botao In PainelDispositivos.Controls.Cast(Of Control).ToList()
                 PainelDispositivos.Controls.Remove(botao)
+                botao.Dispose()
             Next
 
             For ifor As Integer = 0 To TBDispositivos.Count - 1
@@ -376,9 +383,8 @@ Public Structure MSGComandosSMS
             ' so Rows(0) is the next queued command on the recursive call below.
             TBComandos(PosicaoBD).Rows(0).Delete()
             ' Each queued command recurses once, so the call depth grows with the queue length.
-            ' From ten consecutive errors on, the chain stops after one command. The port is
-            ' closed and reopened at exactly 10 and 20 errors, and from 30 on every further error
-            ' sends the alert email.
+            ' The port is closed and reopened at exactly 10 and 20 consecutive errors, and from 30
+            ' on every further error sends the alert email; the chain goes on in every case.
             If ContadorErrosDispositivo.Item(PosicaoBD) < 10 Then
                 DispararComandos(Aporta)
             Else
@@ -388,6 +394,7 @@ Public Structure MSGComandosSMS
                 ElseIf ContadorErrosDispositivo.Item(PosicaoBD) >= 30 Then
                     EnviarEmail("Dispositivo sem resposta em 10 tentativas, Imei: " & TBDispositivos(PosicaoBD).Rows(0).Item("Imei") & ", Porta: " & Aporta.PortName & "<br>Data/Hora:" & Now, "desenvolvimento@empresa.example", "Dispositivo sem resposta", "desenvolvimento@empresa.example", "SolreTra", "SolreTra", "desenvolvimento@empresa.example", "SolreTra")
                 End If
+                DispararComandos(Aporta)
             End If
 
         ElseIf ListaTBMensagensEnviadas(PosicaoBD).Rows.Count > 0 Then
@@ -507,20 +514,21 @@ Public Structure MSGComandosSMS
             If ListaMensagensRecebidas(PosicaoBD).Rows.Count > 0 Then
 
                 Try
-                    ' Delete commands are queued only after the upload returns. If it throws,
-                    ' nothing is deleted from the modem and the rows stay in the table.
-                    ClsDataSet.SalvaDados(Nothing, "Mensagens", ClsDataSet.acao.insert, ListaMensagensRecebidas(PosicaoBD), False, TBDispositivos(PosicaoBD).Rows(0).Item("Imei"), "")
-
-                    For iFor As Integer = 0 To ListaMensagensRecebidas(PosicaoBD).Rows.Count - 1
-                        ' For example, item 0 "CMGL: 3," gives "AT+CMGD=3".
-                        Dim Comando As String = "AT+CMGD=" & Replace(Replace(ListaMensagensRecebidas(PosicaoBD).Rows(iFor).Item("Posicao"), "CMGL:", ""), ",", "").Trim
-                        AdicionaFila(PosicaoBD, TBDispositivos(PosicaoBD).Rows(0).Item("porta"), Comando, TBDispositivos(PosicaoBD).Rows(0).Item("Imei"))
-                    Next
-                    ListaMensagensRecebidas(PosicaoBD).Clear()
+                    ' Delete commands are queued only after the upload went through. If it fails
+                    ' or throws, nothing is deleted from the modem and the next listing brings
+                    ' the messages again, so the rows are cleared in any case.
+                    If ClsDataSet.SalvaDados(Nothing, "Mensagens", ClsDataSet.acao.insert, ListaMensagensRecebidas(PosicaoBD), False, TBDispositivos(PosicaoBD).Rows(0).Item("Imei"), "") Then
+                        For iFor As Integer = 0 To ListaMensagensRecebidas(PosicaoBD).Rows.Count - 1
+                            ' For example, item 0 "CMGL: 3," gives "AT+CMGD=3".
+                            Dim Comando As String = "AT+CMGD=" & Replace(Replace(ListaMensagensRecebidas(PosicaoBD).Rows(iFor).Item("Posicao"), "CMGL:", ""), ",", "").Trim
+                            AdicionaFila(PosicaoBD, TBDispositivos(PosicaoBD).Rows(0).Item("porta"), Comando, TBDispositivos(PosicaoBD).Rows(0).Item("Imei"))
+                        Next
+                    End If
 
                 Catch ex As Exception
 
                 End Try
+                ListaMensagensRecebidas(PosicaoBD).Clear()
 
                 Return RespostasPossiveis.ComandoSucesso
             End If
@@ -543,8 +551,9 @@ Public Structure MSGComandosSMS
                 ' Relies on the "BT_" & port name given in ProcessaBotoesDispositivos.
                 Dim botao As Button = PainelDispositivos.Controls.Find("BT_" & TBDispositivos(PosicaoBD).Rows(0).Item("porta"), True)(0)
 
-                ' The bands are 0, below 6, below 12, below 18, below 24, then every higher value.
-                ' A parse or lookup failure leaves the icon unchanged and still returns success.
+                ' The bands are 0, below 6, below 12, below 18, below 24, then every higher value
+                ' up to 99, which means unknown. A parse or lookup failure leaves the icon unchanged
+                ' and still returns success.
                 Select Case CDbl(Sinal)
                     Case 0
                         botao.Image = My.Resources.sinal_0
@@ -556,6 +565,8 @@ Public Structure MSGComandosSMS
                         botao.Image = My.Resources.sinal_3
                     Case Is < 24
                         botao.Image = My.Resources.sinal_4
+                    Case Is >= 99
+                        botao.Image = My.Resources.sinal_0
                     Case Else
                         botao.Image = My.Resources.sinal_5
                 End Select

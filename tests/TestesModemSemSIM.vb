@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 Imports Xunit
 Imports SolreTra.Testes.Ambiente
 
@@ -14,23 +13,22 @@ Public Class TestesModemSemSIM
     End Sub
 
     <Fact>
-    Public Sub Erros_ContadosAte10ReabrePortaEParaUmSucessoZera()
+    Public Sub Erros_ContadosReabremAPortaEACadeiaSegueUmSucessoZera()
         Dim Tela = Amb.Formulario
         Dim Porta = CType(Privado(Tela, "PortasInstanciadas"), List(Of IO.Ports.SerialPort))(0)
         Dim Falha = Path.Combine(Amb.Pasta, "falha", "falha")
+        Dim Enviadas = Path.Combine(Amb.Pasta, "falha", "enviadas.txt")
+        ' The modem takes AT+CSCS="UCS2" before it fails.
+        Assert.True(Espera(Function() Tela.TBComandos(0).Rows.Count = 0, 10))
         File.WriteAllText(Falha, "")
         File.WriteAllLines(Path.Combine(Amb.Pasta, "fila.txt"), {"11987654321" & vbTab & New String("a"c, 400), "11987654321" & vbTab & New String("b"c, 400)})
-        Assert.True(Espera(Function() Tela.ContadorErrosDispositivo(0) >= 10, 40))
-        Thread.Sleep(12000)
-        Assert.InRange(Tela.ContadorErrosDispositivo(0), 10, 11)
+        Assert.True(Espera(Function() Tela.ListaTBMensagensEnviadas(0).Rows.Cast(Of Data.DataRow).Count(Function(Linha) Not Linha("FilProcessado")) = 12, 40), "12 envios com ERROR")
         Assert.True(Porta.IsOpen)
-        Assert.NotEqual(0, Tela.TBComandos(0).Rows.Count)
 
         File.Delete(Falha)
+        File.WriteAllLines(Path.Combine(Amb.Pasta, "fila.txt"), {"11987654321" & vbTab & "de volta"})
         Tela.ContadorErrosDispositivo(0) = 5
-        Tela.DispararComandos(Porta)
+        Assert.True(Espera(Function() File.Exists(Enviadas) AndAlso File.ReadAllLines(Enviadas).Last() = "11987654321" & vbTab & "de volta", 30), "envio depois da falha")
         Assert.Equal(0, Tela.ContadorErrosDispositivo(0))
-        Assert.Equal(0, Tela.TBComandos(0).Rows.Count)
-        Assert.Equal("11987654321" & vbTab & New String("b"c, 80), File.ReadAllLines(Path.Combine(Amb.Pasta, "falha", "enviadas.txt")).Last())
     End Sub
 End Class

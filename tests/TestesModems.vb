@@ -73,7 +73,7 @@ Public Class TestesModems
     Public Sub Sinal_FaixasNasBordas()
         Dim Porta = CType(Privado(Tela, "PortasInstanciadas"), List(Of IO.Ports.SerialPort)).First(Function(p) p.PortName = Amb.Portas(0))
         Dim Faixas = {"0", "0,99", "5,99", "6", "11,99", "12", "17,99", "18", "23,99", "24", "99,99"}
-        Dim Imagens = {0, 1, 1, 2, 2, 3, 3, 4, 4, 5, 5}
+        Dim Imagens = {0, 1, 1, 2, 2, 3, 3, 4, 4, 5, 0}
         For i = 0 To Faixas.Length - 1
             Dim Resultado = NaTela(Tela, Function()
                                              Tela.ProcessarRetornos("AT+CSQ" & vbCr & vbCrLf & "+CSQ: " & Faixas(i) & vbCrLf & vbCrLf & "OK" & vbCrLf, Porta)
@@ -84,10 +84,23 @@ Public Class TestesModems
     End Sub
 
     <Fact>
-    Public Sub Recebimento_EnviaAoPainelSemAcentosEApagaDoModem()
-        File.WriteAllLines(Path.Combine(Pasta("recebe"), "recebidas.txt"), {"+5511912345678" & vbTab & "Olá, ""ação"" à vista", "+5521987654321" & vbTab & "Até já"})
+    Public Sub Recebimento_EnviaAoPainelSemAcentosEApagaDoModemSoDepoisDoEnvio()
+        Dim Recebidas = Path.Combine(Pasta("recebe"), "recebidas.txt")
+        Dim Exportado = Path.Combine(Application.StartupPath, Imei(1), "exp_sms.txt")
+        Dim Servidor = Global.SolreTra.My.MySettings.Default.ProcessamentoServidor
+        File.Delete(Exportado)
+        Global.SolreTra.My.MySettings.Default.ProcessamentoServidor = "http://localhost:1/Set"
+        File.WriteAllLines(Recebidas, {"+5511912345678" & vbTab & "Olá, ""ação"" à vista", "+5521987654321" & vbTab & "Até já"})
+        Try
+            Assert.True(Espera(Function() File.Exists(Exportado), 30))
+            Thread.Sleep(2000)
+            Assert.Equal(2, File.ReadAllLines(Recebidas).Count(Function(Linha) Linha <> ""))
+        Finally
+            Global.SolreTra.My.MySettings.Default.ProcessamentoServidor = Servidor
+        End Try
         Dim Uploads = Path.Combine(Amb.Pasta, "uploads")
         Assert.True(Espera(Function() Directory.GetFiles(Uploads, Imei(1) & "-*.json").Length > 0, 30))
+        Assert.Single(Directory.GetFiles(Uploads, Imei(1) & "-*.json"))
         Assert.Equal("[{""CELULARSMS"":""11912345678"",""MENSAGEM"":""Ola, 'acao' a vista""},{""CELULARSMS"":""21987654321"",""MENSAGEM"":""Ate ja""}]",
                      File.ReadAllText(Directory.GetFiles(Uploads, Imei(1) & "-*.json")(0)))
         Assert.True(Espera(Function() File.ReadAllLines(Path.Combine(Pasta("recebe"), "recebidas.txt")).All(Function(Linha) Linha = ""), 10))

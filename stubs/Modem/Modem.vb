@@ -2,6 +2,7 @@
 ' Arguments: its device, its data folder, its IMEI. Data folder: enviadas.txt (sent SMS,
 ' "number<TAB>text"), recebidas.txt (stored SMS, "sender<TAB>text", index = line number),
 ' sinal.txt (rssi, 17 when absent), falha (while it exists every command answers ERROR).
+' With AT+CSCS="UCS2" the numbers and texts it is given and the texts it lists are UCS2 hex.
 Imports System.IO
 Imports System.Text
 
@@ -23,11 +24,17 @@ Module Modem
         While Caractere >= 0
             If NumeroCMGS IsNot Nothing Then
                 If Caractere = 26 Then
-                    File.AppendAllText(Arquivo("enviadas.txt"), NumeroCMGS & vbTab & Linha.ToString().TrimStart(ControlChars.Cr, ControlChars.Lf) & vbLf)
-                    ContadorEnviadas += 1
+                    Dim Texto = Linha.ToString().TrimStart(ControlChars.Cr, ControlChars.Lf)
+                    If ConjuntoUCS2 Then Texto = LerHex(Texto)
+                    If Texto Is Nothing Then
+                        Responde(vbCrLf & "+CMS ERROR: 304" & vbCrLf)
+                    Else
+                        File.AppendAllText(Arquivo("enviadas.txt"), NumeroCMGS & vbTab & Texto & vbLf)
+                        ContadorEnviadas += 1
+                        Responde(vbCrLf & "+CMGS: " & ContadorEnviadas & vbCrLf & vbCrLf & "OK" & vbCrLf)
+                    End If
                     NumeroCMGS = Nothing
                     Linha.Clear()
-                    Responde(vbCrLf & "+CMGS: " & ContadorEnviadas & vbCrLf & vbCrLf & "OK" & vbCrLf)
                 Else
                     Linha.Append(ChrW(Caractere))
                 End If
@@ -67,7 +74,8 @@ Module Modem
                 Return OK
             Case Comando.StartsWith("AT+CMGS=""") And Comando.EndsWith("""")
                 NumeroCMGS = Comando.Substring(9, Comando.Length - 10)
-                Return vbCrLf & "> "
+                If ConjuntoUCS2 Then NumeroCMGS = LerHex(NumeroCMGS)
+                Return If(NumeroCMGS Is Nothing, vbCrLf & "ERROR" & vbCrLf, vbCrLf & "> ")
             Case Comando = "AT+CSQ"
                 Dim Sinal = If(File.Exists(Arquivo("sinal.txt")), File.ReadAllText(Arquivo("sinal.txt")).Trim(), "17")
                 Return vbCrLf & "+CSQ: " & Sinal & ",99" & vbCrLf & OK
@@ -91,6 +99,15 @@ Module Modem
                 Return OK
         End Select
         Return vbCrLf & "ERROR" & vbCrLf
+    End Function
+
+    Private Function LerHex(Texto As String) As String
+        If Texto.Length Mod 4 <> 0 Then Return Nothing
+        Dim Bytes(Texto.Length \ 2 - 1) As Byte
+        For i = 0 To Bytes.Length - 1
+            If Not Byte.TryParse(Texto.Substring(2 * i, 2), Globalization.NumberStyles.AllowHexSpecifier, Nothing, Bytes(i)) Then Return Nothing
+        Next
+        Return Encoding.BigEndianUnicode.GetString(Bytes)
     End Function
 
     Private Function LerRecebidas() As String()
