@@ -552,8 +552,8 @@ Public Structure MSGComandosSMS
                 Dim botao As Button = PainelDispositivos.Controls.Find("BT_" & TBDispositivos(PosicaoBD).Rows(0).Item("porta"), True)(0)
 
                 ' The bands are 0, below 6, below 12, below 18, below 24, then every higher value
-                ' up to 99, which means unknown. A parse or lookup failure leaves the icon unchanged
-                ' and still returns success.
+                ' but 99 (unknown), which shows no signal. A parse or lookup failure leaves the icon
+                ' unchanged and still returns success.
                 Select Case CDbl(Sinal)
                     Case 0
                         botao.Image = My.Resources.sinal_0
