@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 Imports SolreTra.Testes.Ambiente
 
-''' <summary>Job 11, on SolreTra with one modem stand-in that starts answering ERROR.</summary>
+''' <summary>The error count, on SolreTra with one modem stand-in that starts answering ERROR.</summary>
 Public Class TestesModemSemSIM
     Implements IClassFixture(Of AmbienteModemSemSIM)
 

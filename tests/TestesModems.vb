@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports SolreTra.Testes.Ambiente
 
-''' <summary>Jobs 5 to 10 and the signal bands, on SolreTra started with two modem stand-ins.</summary>
+''' <summary>Opening, identifying, sending, signal, receiving and the log, on SolreTra started with two modem stand-ins.</summary>
 Public Class TestesModems
     Implements IClassFixture(Of AmbienteDoisModems)
 

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports SolreTra.Testes.Ambiente
 
-''' <summary>Jobs 1 to 4 and the panel's rules, on SolreTra started with no modem.</summary>
+''' <summary>The window, the tray and the panel's rules, on SolreTra started with no modem.</summary>
 Public Class TestesSemModem
     Implements IClassFixture(Of AmbienteSemModem)
 
@@ -96,7 +96,7 @@ Public Class TestesSemModem
     End Sub
 End Class
 
-''' <summary>Job 4, on a SolreTra of its own that the test closes.</summary>
+''' <summary>Closing, on a SolreTra of its own that the test closes.</summary>
 Public Class TestesEncerrar
     Implements IClassFixture(Of AmbienteSemModem)
 
