@@ -109,11 +109,9 @@ Public Class ClsDataSet
 
             ' Result throws when the download failed or was cancelled; the catch then raises
             ' XMLProcessado with Nothing.
-            Dim RespostaBytes = e.Result
-            Dim VResposta = RespostaBytes
-            Dim VSringReader As New System.IO.StringReader(VResposta)
+            Dim VStringReader As New System.IO.StringReader(e.Result)
 
-            VXMLDataSet.ReadXml(VSringReader)
+            VXMLDataSet.ReadXml(VStringReader)
 
             RaiseEvent XMLProcessado(VXMLDataSet)
         Catch ex As Exception

@@ -49,7 +49,6 @@ Public Structure MSGComandosSMS
         VerificaNovosDispositivos()
     End Sub
     Private Sub UnhandledException_Handler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
-        Dim ex As Exception = CType(args.ExceptionObject, Exception)
         Threading.Thread.CurrentThread.Suspend()
     End Sub
 
@@ -90,19 +89,19 @@ Public Structure MSGComandosSMS
                         ' Splits the text into at most three 160-character parts. For example, 400
                         ' characters become 160, 160 and 80, and anything past 480 is not sent.
                         If Len(MsgOriginal) > 160 Then
-                            Mensagem1 = MsgOriginal.ToString.Substring(0, 160)
+                            Mensagem1 = MsgOriginal.Substring(0, 160)
                             MsgOriginal = MsgOriginal.Substring(160)
                             Mensagem2 = MsgOriginal
                         End If
 
                         If Len(MsgOriginal) > 160 Then
-                            Mensagem2 = MsgOriginal.ToString.Substring(0, 160)
+                            Mensagem2 = MsgOriginal.Substring(0, 160)
                             MsgOriginal = MsgOriginal.Substring(160)
                             Mensagem3 = MsgOriginal
                         End If
 
                         If Len(MsgOriginal) > 160 Then
-                            Mensagem3 = MsgOriginal.ToString.Substring(0, 160)
+                            Mensagem3 = MsgOriginal.Substring(0, 160)
                         End If
 
 
@@ -221,8 +220,6 @@ Public Structure MSGComandosSMS
             ' Null characters are dropped and line feeds become spaces.
             Retorno = System.Text.Encoding.BigEndianUnicode.GetString(oL.ToArray()).Replace(vbNullChar, "").Replace(vbLf, " ")
         Catch ex As Exception
-            Dim msg As String
-            msg = ex.Message
         End Try
         Return Retorno
     End Function
@@ -231,9 +228,9 @@ Public Structure MSGComandosSMS
     End Function
     Sub timerDisparado(state As Object)
         Try
-            If Not IsNothing(PortasInstanciadas(state.ToString)) And PortasInstanciadas(state.ToString).IsOpen Then
+            If Not IsNothing(PortasInstanciadas(state)) And PortasInstanciadas(state).IsOpen Then
 
-                Dim Posicao As Integer = state.ToString
+                Dim Posicao As Integer = state
                 If TBDispositivos.Count > 0 Then
                     ' A new round is queued only when the previous one has drained and the IMEI is
                     ' known.
@@ -260,7 +257,7 @@ Public Structure MSGComandosSMS
 
             Else
 
-                ExibeRetornosComandos("Porta: " & PortasInstanciadas(state.ToString).PortName & " - Aberta: " & PortasInstanciadas(state.ToString).IsOpen)
+                ExibeRetornosComandos("Porta: " & PortasInstanciadas(state).PortName & " - Aberta: " & PortasInstanciadas(state).IsOpen)
 
             End If
 

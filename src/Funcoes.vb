@@ -35,14 +35,12 @@ Public Class Funcoes
     Public Shared Function MetodoLerConteudo(ByVal tipo As Integer, ByVal URLendereco As String) As String
 
         Dim PaginaCodigo As String = ""
-        Dim WC As Net.WebClient
         Dim HTML As Net.HttpWebRequest
         Dim Resposta As Net.WebResponse = Nothing
         Dim MeuStream As IO.StreamReader
 
         Try
 
-                WC = New Net.WebClient
                 HTML = Net.WebRequest.Create(URLendereco)
                 HTML.UserAgent = "Mozilla/5.0 (Windows NT 6.1; WOW64) AppleWebKit/537.1 (KHTML, like Gecko) Chrome/21.0.1180.83 Safari/537.1"
                 HTML.AllowAutoRedirect = True
