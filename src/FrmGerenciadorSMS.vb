@@ -135,8 +135,8 @@ Public Structure MSGComandosSMS
     Private Sub AbrePortas(Porta As String)
 
         ' Porta is expected as "name:value", and only the name is used to open the port.
-        Dim PortaTeste As String = Split(Porta, ":")(0)
-        Dim aporta As IO.Ports.SerialPort = ModemConectado(Split(Porta, ":")(0))
+        Dim NomePorta As String = Split(Porta, ":")(0)
+        Dim aporta As IO.Ports.SerialPort = ModemConectado(NomePorta)
 
         If aporta IsNot Nothing Then
 
@@ -172,10 +172,10 @@ Public Structure MSGComandosSMS
                 ' ATI goes first because its reply fills the IMEI, and timerDisparado does nothing for
                 ' this modem until then. Text mode lets AT+CMGS take a quoted number and text closed
                 ' by Chr(26). The UCS2 character set makes received text arrive as hex for LerUCS2.
-                AdicionaFila(Posicao, Split(Porta, ":")(0), "ATI" & vbCr, "")
-                AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CMGF=1" & vbCr, "")
-                AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CPMS=""SM""" & vbCr, "")
-                AdicionaFila(Posicao, Split(Porta, ":")(0), "AT+CSCS=""UCS2""" & vbCr, "")
+                AdicionaFila(Posicao, NomePorta, "ATI" & vbCr, "")
+                AdicionaFila(Posicao, NomePorta, "AT+CMGF=1" & vbCr, "")
+                AdicionaFila(Posicao, NomePorta, "AT+CPMS=""SM""" & vbCr, "")
+                AdicionaFila(Posicao, NomePorta, "AT+CSCS=""UCS2""" & vbCr, "")
 
                 ' Must be added before DispararComandos. The ATI reply is handled inside that call,
                 ' and RecuperaFilaMensagens writes into this slot.
@@ -187,9 +187,9 @@ Public Structure MSGComandosSMS
             ' and removed below.
             Dim ListaDispositivos As New List(Of Integer)
             For Each portainstanciada In PortasInstanciadas
-                If PortaTeste = portainstanciada.PortName Then
+                If NomePorta = portainstanciada.PortName Then
                     For iFor2 As Integer = 0 To TBDispositivos.Count - 1
-                        If TBDispositivos(iFor2).Rows(0).Item("porta") = PortaTeste Then
+                        If TBDispositivos(iFor2).Rows(0).Item("porta") = NomePorta Then
                             ListaDispositivos.Add(iFor2)
                             Exit For
                         End If
@@ -205,26 +205,26 @@ Public Structure MSGComandosSMS
 
         End If
     End Sub
-    Private Function LerUCS2(ByVal iText As String) As String
-        Dim oL As New List(Of Byte)
+    Private Function LerUCS2(ByVal Texto As String) As String
+        Dim Bytes As New List(Of Byte)
         Dim Retorno As String = ""
         Try
 
-            iText = iText.Replace(vbNewLine, "").Replace("OK", "")
+            Texto = Texto.Replace(vbNewLine, "").Replace("OK", "")
 
             ' Input is hex, two digits per byte, read as big-endian UTF-16, so "00480069" gives
             ' "Hi". An odd length or a non-hex digit ends in the catch and returns "".
-            For f As Integer = 0 To iText.Length - 1 Step 2
-                oL.Add(Byte.Parse(iText.Substring(f, 2), Globalization.NumberStyles.HexNumber))
+            For f As Integer = 0 To Texto.Length - 1 Step 2
+                Bytes.Add(Byte.Parse(Texto.Substring(f, 2), Globalization.NumberStyles.HexNumber))
             Next
             ' Null characters are dropped and line feeds become spaces.
-            Retorno = System.Text.Encoding.BigEndianUnicode.GetString(oL.ToArray()).Replace(vbNullChar, "").Replace(vbLf, " ")
+            Retorno = System.Text.Encoding.BigEndianUnicode.GetString(Bytes.ToArray()).Replace(vbNullChar, "").Replace(vbLf, " ")
         Catch ex As Exception
         End Try
         Return Retorno
     End Function
-    Private Function EscreverUCS2(ByVal iText As String) As String
-        Return BitConverter.ToString(System.Text.Encoding.BigEndianUnicode.GetBytes(iText)).Replace("-", "")
+    Private Function EscreverUCS2(ByVal Texto As String) As String
+        Return BitConverter.ToString(System.Text.Encoding.BigEndianUnicode.GetBytes(Texto)).Replace("-", "")
     End Function
     Sub timerDisparado(state As Object)
         Try

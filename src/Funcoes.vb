@@ -27,7 +27,7 @@ Public Class Funcoes
 #End Region
 
     ''' <summary>
-    ''' Irá ler o conteudo de uma pagina usando como metodo 2 (WebClent .DownloadData())
+    ''' Irá ler o conteudo de uma pagina usando como metodo 2 (WebClient .DownloadData())
     ''' </summary>
     ''' <param name="tipo">Tipo de measotos (Sendo igual a [1] irá ser utilizado o metodo 2 caso contrário metodo 1).</param>
     ''' <param name="URLendereco"></param>
@@ -35,18 +35,18 @@ Public Class Funcoes
     Public Shared Function MetodoLerConteudo(ByVal tipo As Integer, ByVal URLendereco As String) As String
 
         Dim PaginaCodigo As String = ""
-        Dim HTML As Net.HttpWebRequest
+        Dim Requisicao As Net.HttpWebRequest
         Dim Resposta As Net.WebResponse = Nothing
         Dim MeuStream As IO.StreamReader
 
         Try
 
-                HTML = Net.WebRequest.Create(URLendereco)
-                HTML.UserAgent = "Mozilla/5.0 (Windows NT 6.1; WOW64) AppleWebKit/537.1 (KHTML, like Gecko) Chrome/21.0.1180.83 Safari/537.1"
-                HTML.AllowAutoRedirect = True
+                Requisicao = Net.WebRequest.Create(URLendereco)
+                Requisicao.UserAgent = "Mozilla/5.0 (Windows NT 6.1; WOW64) AppleWebKit/537.1 (KHTML, like Gecko) Chrome/21.0.1180.83 Safari/537.1"
+                Requisicao.AllowAutoRedirect = True
                 ' Timeout is in milliseconds, so 6000 allows 6 seconds for the request.
-                HTML.Timeout = 6000
-                Resposta = HTML.GetResponse
+                Requisicao.Timeout = 6000
+                Resposta = Requisicao.GetResponse
                 MeuStream = New IO.StreamReader(Resposta.GetResponseStream)
                 PaginaCodigo = MeuStream.ReadToEnd
                 MeuStream.Dispose()
@@ -73,14 +73,14 @@ Public Class Funcoes
     Public Shared Function RecuperaModemsDisponiveis() As List(Of String)
 
         ' With no modems found, an empty list is returned, never Nothing.
-        Dim ModensDisponives As New List(Of String)
+        Dim ModensDisponiveis As New List(Of String)
 
         Dim Searcher As ManagementObjectSearcher
         Dim WMI_String As String
 
         WMI_String = "Select * from Win32_POTSModem"
 
-        ModensDisponives.Clear()
+        ModensDisponiveis.Clear()
 
         ' A failed WMI query only leaves the list empty. Exception types other than
         ' ManagementException still reach the caller.
@@ -90,7 +90,7 @@ Public Class Funcoes
             For Each W As ManagementObject In Searcher.Get()
                 ' Each entry has the form "<AttachedTo>: <Description>", joining the port the
                 ' modem is attached to with its description.
-                ModensDisponives.Add(String.Format("{0}: {1}", W.Item("AttachedTo"), W.Item("Description")))
+                ModensDisponiveis.Add(String.Format("{0}: {1}", W.Item("AttachedTo"), W.Item("Description")))
             Next
 
             Searcher.Dispose()
@@ -100,9 +100,9 @@ Public Class Funcoes
         End Try
 
         ' Entries sort as plain text, so "COM10: ..." comes before "COM2: ...".
-        ModensDisponives.Sort()
+        ModensDisponiveis.Sort()
 
-        Return ModensDisponives
+        Return ModensDisponiveis
 
     End Function
 
